@@ -275,11 +275,13 @@ Namespace BExXMLServices
             End Try
         End Sub
 
+        ''' <summary>
+        ''' Loads the XML written to the writer, as Transform(xsl, args, TextWriter) returns it; a
+        ''' StringWriter gives back what was written through ToString.
+        ''' </summary>
         Public Sub FromWriter(ByVal i As TextWriter)
-            MsgBox("XMLDoc::FromWriter, Not Implemented")
-            BExTrace.WriteLine("$BExXMLServices_BExXMLDoc.vb:FromWriter:69$ FromWRiter Not implemented")
-            If BExTrace.TrcBatch.TraceVerbose Then
-            End If
+            i.Flush()
+            Me.LoadXml(i.ToString)
 
         End Sub
 
@@ -415,12 +417,7 @@ Namespace BExXMLServices
             Dim loXslt As New Xsl.XslTransform
             Dim lResolver As XmlResolver = BExXThree.theResolver(iArgs)
             loXslt.Load(iXSL, lResolver, Me.GetType.Assembly.Evidence)
-            Dim loNav As IXPathNavigable
-            Dim loReader As XmlReader
             'Transform the file.
-            loNav = Me
-            loReader = loXslt.Transform(loNav, iArgs, lResolver)
-            Me.Load(loReader)
             Dim loSW As New StringWriter
             Dim loXTW As New Xml.XmlTextWriter(loSW)
             loXslt.Transform(Me, iArgs, loXTW, lResolver)
@@ -976,11 +973,11 @@ Namespace BExXMLServices
                                 ' Only the first top-level node of the decoded content is moved
                                 ' into the element. The packed value must therefore hold a single
                                 ' node for nothing to be dropped.
-                                lAttr.OwnerElement.PrependChild(loTemp.FirstChild)
-                                If loTemp.FirstChild IsNot Nothing AndAlso _
-                                    loTemp.FirstChild.NodeType = XmlNodeType.Element AndAlso _
-                                    loTemp.FirstChild.LocalName = "attribute" Then
-                                    Dim ldAttr As XmlElement = DirectCast(loTemp.FirstChild, XmlElement)
+                                Dim loMoved As XmlNode = lAttr.OwnerElement.PrependChild(loTemp.FirstChild)
+                                If loMoved IsNot Nothing AndAlso _
+                                    loMoved.NodeType = XmlNodeType.Element AndAlso _
+                                    loMoved.LocalName = "attribute" Then
+                                    Dim ldAttr As XmlElement = DirectCast(loMoved, XmlElement)
                                     If Not ldAttr.HasAttribute("name") OrElse ldAttr.GetAttribute("name") = String.Empty Then
                                         ldAttr.SetAttribute("name", lAttr.Name)
                                     End If

@@ -305,7 +305,7 @@ Namespace BExXMLServices
                     Case Else
 
                 End Select
-                Prefix = iStr.Substring(0, M.Groups(2).Index)
+                Prefix = iStr.Substring(0, M.Groups(0).Index)
                 Suffix = iStr.Substring(M.Groups(0).Index + M.Groups(0).Length)
                 iStr = Prefix + OpRes.ToString + Suffix
                 M = R.Match(iStr)

@@ -45,6 +45,7 @@ Namespace BExXMLServices
     ''' with "msxsl" is traced and skipped.
     ''' </summary>
     Sub XSLCmdParse(cmd As String, context As String, iEnvArgs As BExXSLTArgumentList)
+      cmdline = cmd
       Dim lcmd As String = cmd.ToLower
 
       If lcmd.StartsWith("rem") Then
@@ -424,7 +425,8 @@ Namespace BExXMLServices
       If BExTrace.TrcBatch.TraceVerbose Then
       End If
 
-      Throw New BExXMLServiceException(lStr, ex)
+      mLastException = New BExXMLServiceException(lStr, ex)
+      Throw mLastException
     End Sub
     ''' <summary>
     ''' The page holds the last trace directory, the last exception and at most one level of inner
