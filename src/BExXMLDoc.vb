@@ -628,7 +628,7 @@ Namespace BExXMLServices
             Return iStr.StartsWith(cPACKAttrPrefix)
         End Function
         Public Shared Function isPackedAttribute(ByVal iObj As mshtml.IHTMLElement, ByVal iAttrName As String) As Boolean
-            Return isPackedAttribute(CStr(iObj.getAttribute(iAttrName)))
+            Return isPackedAttribute(If(CStr(iObj.getAttribute(iAttrName)), String.Empty))
         End Function
 
         ''' <summary>
@@ -666,7 +666,7 @@ Namespace BExXMLServices
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Shared Function getPackedAttributeStringValue(ByVal iObj As mshtml.IHTMLElement, ByVal iAttrName As String) As String
-            Dim lsStr As String = CStr(iObj.getAttribute(iAttrName))
+            Dim lsStr As String = If(CStr(iObj.getAttribute(iAttrName)), String.Empty)
             ' Trace.Assert only reports the failure. A value without the prefix still returns an
             ' empty string on the next line.
             Diagnostics.Trace.Assert(isPackedAttribute(lsStr))

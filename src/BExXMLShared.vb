@@ -1295,6 +1295,7 @@ Namespace BExXMLServices
                 End Property
                 Public ReadOnly Property Str() As String
                     Get
+                        If IsAttribute Then Return "@" & mStrElement
                         If mAttribString = String.Empty Then
                             Return mStrElement & mStrCount
                         Else
