@@ -11,6 +11,41 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub J8_Rule_ResolvesFileParametersContextAndErrors()
+        Put("rules/inc/d.xml", "<d>ctx</d>") : Put("top.xml", "<t>root</t>")
+        Put("rules/look.xsl", CopyXsl & "<xsl:param name='LOOKFILE'/><xsl:param name='CONTEXTBWURI'/><xsl:param name='ROOTBWURI'/><xsl:template match='/*'><r f='{document($LOOKFILE)/*}' c='{document(concat($CONTEXTBWURI, ""inc/d.xml""))}' t='{document(concat($ROOTBWURI, ""top.xml""))}'/></xsl:template></xsl:stylesheet>")
+        Put("rules/tag.xsl", CopyXsl & "<xsl:template match='/*'><x>tmp</x></xsl:template></xsl:stylesheet>")
+        ' The rule's folder goes in front of its file names but not of its parameter values, so
+        ' a temporary document is named in a parameter by its full name.
+        Put("rules/r.rul", "msxsl RULEINPUT tag.xsl -o temporary1" & vbLf & "copy a b" & vbLf & "msxsl40 RULEINPUT look.xsl -o RULEOUTPUT LOOKFILE=rules/temporary1")
+        Dim lArgs As New BExXSLTArgumentList : lArgs.AddParam("RULEOUTPUT", "result")
+        Dim lIn As New BExXMLDoc : lIn.LoadXml("<a/>")
+        Dim lOut As BExXMLDoc = lIn.TransformByRule("rules/r.rul", lArgs)
+        Assert.Equal("<r f=""tmp"" c=""ctx"" t=""root"" />", lOut.OuterXml)
+        Assert.Same(lOut, BExXThree.Document("result"))
+        Assert.Equal("rules/", lArgs.GetParam("CONTEXTDIR", ""))
+
+        lIn.TransformInplaceByRule("rules/r.rul", lArgs)
+        Assert.Equal(lOut.OuterXml, lIn.OuterXml)
+        Assert.Null(BExXSLCommand.GetCommand("rem x", "", lArgs))
+        Assert.Null(BExXSLCommand.GetCommand("unknown x", "", lArgs))
+        Assert.Throws(Of BExXMLServiceException)(Function() BExXMLDoc.FactoryFromTransformByRule("rules/none.rul"))
+    End Sub
+
+    <Fact>
+    Public Sub J9_RuleNONXML_LastStepWritesText()
+        Put("r/up.xsl", CopyXsl & "<xsl:template match='@n'><xsl:attribute name='n'><xsl:value-of select='translate(., ""ab"", ""AB"")'/></xsl:attribute></xsl:template></xsl:stylesheet>")
+        Put("r/sql.xsl", CopyXsl & "<xsl:output method='text'/><xsl:param name='S'/><xsl:template match='/t'>SELECT <xsl:value-of select='@n'/> FROM <xsl:value-of select='$S'/>;</xsl:template></xsl:stylesheet>")
+        Put("r/r.rul", "msxsl RULEINPUT up.xsl -o temporary" & vbLf & "msxsl2nonxml temporary sql.xsl -o temporary.sql S=dbo")
+        Put("in.xml", "<t n='ab'/>")
+        Dim lIn As New BExXMLDoc : lIn.LoadFile("in.xml")
+        Assert.Equal("SELECT AB FROM dbo;", lIn.TransformByRuleNONXML("r/r.rul").ToString)
+        Dim lArgs As New BExXSLTArgumentList : lArgs.AddParam("RULEINPUT", "in.xml")
+        Assert.Equal("SELECT AB FROM dbo;", BExXMLDoc.FactoryTransformByRuleNONXML("r/r.rul", lArgs).ToString)
+        Assert.Equal("SELECT AB FROM dbo;", BExXThree.ExecuteRuleNONXML("r/r.rul", lIn, New BExXSLTArgumentList).ToString)
+    End Sub
+
+    <Fact>
     Public Sub J10_TracedRule_LeavesEachStepInItsTraceFolder()
         Put("r/copy.xsl", CopyXsl & "</xsl:stylesheet>")
         Put("r/r.rul", "msxsl RULEINPUT copy.xsl -o temporary1 Mode=x")
