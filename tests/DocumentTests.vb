@@ -12,6 +12,9 @@ Public Class DocumentTests
         Assert.Equal(BExXMLDoc.XMLDocType.XML, lXml.DocType)
         Assert.Same(lXsl, BExXThree.Document("in/a.xsl"))
         Assert.Equal("<c />", New BExXMLDoc(lXml.DocumentElement).OuterXml)
+        Dim lRead As New BExXMLDoc : lRead.Load(XmlReader.Create(New StringReader("<r/>")))
+        Assert.Equal("<r />", lRead.OuterXml)
+        Assert.Throws(Of BExXMLServiceException)(Sub() lRead.Load(XmlReader.Create(New StringReader("<r>"))))
     End Sub
 
     <Fact>
