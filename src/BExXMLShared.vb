@@ -286,15 +286,11 @@ Namespace BExXMLServices
             Dim R As Regex = New Regex(Lit)
             Dim M As Match = R.Match(iStr)
             While M.Success
-                Dim Op1, Op2, Sign, OpRes As Integer
+                Dim Op1, Op2, OpRes As Integer
                 Dim Prefix, Suffix As String
                 Dim Op As String
-                If M.Groups(1).Value = "-" Then
-                    Sign = -1
-                Else
-                    Sign = +1
-                End If
-                Op1 = Sign * Integer.Parse(M.Groups(2).Value)
+                ' A "-" before the left operand stays in the prefix, so the product is unsigned.
+                Op1 = Integer.Parse(M.Groups(2).Value)
                 Op = M.Groups(3).Value
                 Op2 = Integer.Parse(M.Groups(4).Value)
                 Select Case Op
@@ -305,7 +301,7 @@ Namespace BExXMLServices
                     Case Else
 
                 End Select
-                Prefix = iStr.Substring(0, M.Groups(0).Index)
+                Prefix = iStr.Substring(0, M.Groups(2).Index)
                 Suffix = iStr.Substring(M.Groups(0).Index + M.Groups(0).Length)
                 iStr = Prefix + OpRes.ToString + Suffix
                 M = R.Match(iStr)
