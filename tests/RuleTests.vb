@@ -48,20 +48,27 @@ Public Class RuleTests
     <Fact>
     Public Sub J10_TracedRule_LeavesEachStepInItsTraceFolder()
         Put("r/copy.xsl", CopyXsl & "</xsl:stylesheet>")
-        Put("r/r.rul", "msxsl RULEINPUT copy.xsl -o temporary1 Mode=x")
+        Put("r/text.xsl", CopyXsl & "<xsl:output method='text'/><xsl:template match='/'>t</xsl:template></xsl:stylesheet>")
+        Put("r/r.rul", "msxsl RULEINPUT copy.xsl -o temporary1 Mode=x" & vbLf & "msxsl2nonxml temporary1 text.xsl -o temporary2")
         Dim lIn As New BExXMLDoc : lIn.LoadXml("<a/>")
         BExCommon.BExLogServices.BExTrace.TrcApp.Level = TraceLevel.Verbose
         Try
-            lIn.TransformByRule("r/r.rul")
+            lIn.TransformByRuleNONXML("r/r.rul")
         Finally
             BExCommon.BExLogServices.BExTrace.TrcApp.Level = TraceLevel.Off
         End Try
-        Dim lDir As String = BExCommon.BExFileServices.ResolveFilename(BExCommon.BExFileServices.LastUniqueTraceDir())
-        Dim lFiles As New List(Of String)(Directory.GetFiles(lDir))
-        For Each lExt As String In {".cmd.xml", ".xsl", ".inp.xml", ".out.xml"}
-            Assert.Single(lFiles.FindAll(Function(f) f.EndsWith(lExt) AndAlso Not f.EndsWith(".out" & lExt)))
+        Dim lDirs() As String = Directory.GetDirectories(Path.Combine(Root, "trace"))
+        Assert.Equal(2, lDirs.Length)
+        Assert.EndsWith("_text.xsl", BExCommon.BExFileServices.LastUniqueTraceDir().TrimEnd("/"c))
+        For Each lExt As String In {".cmd.xml", ".xsl", ".inp.xml", ".out.xml", ".out.nonxml"}
+            Dim lCount As Integer = 0
+            For Each lDir As String In lDirs
+                lCount += Directory.GetFiles(lDir, "*" & lExt).Length - Directory.GetFiles(lDir, "*.out" & lExt).Length
+            Next
+            Assert.Equal(If(lExt.StartsWith(".out"), 1, 2), lCount)
         Next
-        Dim lCmd As New XmlDocument : lCmd.Load(lFiles.Find(Function(f) f.EndsWith(".cmd.xml")))
+        Dim lCmd As New XmlDocument
+        lCmd.Load(Directory.GetFiles(Path.Combine(Root, "trace"), "*.cmd.xml", SearchOption.AllDirectories).First(Function(f) f.Contains("_copy.xsl")))
         Assert.Equal("msxsl RULEINPUT copy.xsl -o temporary1 Mode=x", lCmd.DocumentElement("CMDLINE", BExXThree.BINamespaceURI).InnerText)
         Assert.Equal("x", lCmd.SelectSingleNode("//*[@name='Mode']").InnerText)
     End Sub
