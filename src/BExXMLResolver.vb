@@ -42,7 +42,8 @@ Namespace BExXMLServices
                 lKey = relativeUri.Substring(cRootURI.Length)
             ElseIf BExXThree.XMLDocs.ContainsKey(relativeUri) Then
                 lKey = relativeUri
-            ElseIf (ibaseURI Is Nothing OrElse ibaseURI.OriginalString = "") AndAlso Not Uri.IsWellFormedUriString(relativeUri, UriKind.Absolute) Then
+            ElseIf (ibaseURI Is Nothing OrElse ibaseURI.OriginalString = "") AndAlso Not Path.IsPathRooted(relativeUri) _
+                    AndAlso Not Uri.IsWellFormedUriString(relativeUri, UriKind.Absolute) Then
                 lKey = mContextDir & relativeUri
             Else
                 Return MyBase.ResolveUri(ibaseURI, relativeUri)

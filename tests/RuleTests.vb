@@ -24,6 +24,8 @@ Public Class RuleTests
         Assert.Equal("<r f=""tmp"" c=""ctx"" t=""root"" />", lOut.OuterXml)
         Assert.Same(lOut, BExXThree.Document("result"))
         Assert.Equal("rules/", lArgs.GetParam("CONTEXTDIR", ""))
+        ' A stylesheet without a base URI reads relative names under CONTEXTDIR.
+        Assert.Equal("<r>ctx</r>", lIn.Transform(Xsl("<xsl:template match='a'><r><xsl:value-of select=""document('inc/d.xml')""/></r></xsl:template>"), lArgs).OuterXml)
 
         lIn.TransformInplaceByRule("rules/r.rul", lArgs)
         Assert.Equal(lOut.OuterXml, lIn.OuterXml)
