@@ -18,6 +18,27 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub J1_MalformedFile_ReachesStdExceptionAndErrorPage()
+        Put("broken.xml", "<a><b></a>")
+        Dim lFn As String = Path.Combine(Root, "broken.xml")
+        Dim lLoads As New List(Of Action) From {
+            Sub() Call New BExXMLDoc().LoadFileFN(lFn), Sub() Call New BExXMLDoc().Load("broken.xml"),
+            Sub() Call New BExXMLDoc().LoadFile("broken.xml")}
+        For Each lLoad As Action In lLoads
+            Dim lEx As BExXMLServiceException = Assert.Throws(Of BExXMLServiceException)(lLoad)
+            Assert.Contains("XMLException", lEx.Message)
+            Assert.Contains("Filename=", lEx.Message)
+            Assert.Contains("broken.xml", lEx.Message)
+            Assert.IsType(Of XmlException)(lEx.InnerException)
+        Next
+        Dim lHtml As String = BExXThree.ErrorHTML()
+        Assert.Contains("Filename=" & lFn, lHtml)
+        Assert.Contains("Inner Exception", lHtml)
+        Dim lMissing As New BExXMLDoc : lMissing.LoadFile("missing.xml")
+        Assert.Null(lMissing.DocumentElement)
+    End Sub
+
+    <Fact>
     Public Sub J2_DocumentCache_LoadsOnceSharesReplacesAndRemoves()
         Put("a.xml", "<a/>")
         Dim lA As BExXMLDoc = BExXThree.Document("a.xml")

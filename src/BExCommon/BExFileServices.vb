@@ -58,13 +58,17 @@ Namespace Global.BExCommon
             Return New StreamReader(lFn)
         End Function
 
-        ''' <summary>Whether the file can be loaded again now, that is whether it exists.</summary>
+        ''' <summary>
+        ''' Would fetch a fresh copy of the file from where it came from before a failed load is
+        ''' retried. Files are read from disk only and there is no other copy, so nothing is fetched
+        ''' and the answer is False.
+        ''' </summary>
         Public Shared Function ForceReloadFile(ByVal iKey As String) As Boolean
             Return ForceReloadFileFN(ResolveFilename(iKey))
         End Function
 
         Public Shared Function ForceReloadFileFN(ByVal iFullFn As String) As Boolean
-            Return File.Exists(iFullFn)
+            Return False
         End Function
 
         Private Shared Function NextUniqueName() As String
