@@ -283,8 +283,8 @@ Namespace BExXMLServices
 
 #Region "Rule Interface Legacy"
     ''' <summary>
-    ''' cmds must hold at least one command, because the last one is read after the loop. res holds
-    ''' the output key of the last xslt command.
+    ''' res holds the output key of the last xslt command and lArgs its parameters, whose RULEOUTPUT
+    ''' names the result. Without an xslt command, the rule gives back its RULEINPUT.
     ''' </summary>
     Public Shared Function XMLExec(cmds As BExXMLCommands, iSource As BExXMLDoc, xArgs As BExXSLTArgumentList, Optional iNonXML As Boolean = False) As BExXMLDoc
       If iSource IsNot Nothing Then
@@ -292,17 +292,19 @@ Namespace BExXMLServices
       End If
 
       Dim lcmd As BExXSLCommand
-      Dim res As String
+      Dim res As String = xArgs.GetParam("RULEINPUT", "")
+      Dim lArgs As BExXSLTArgumentList = xArgs
       For Each lcmd In cmds
         XMLExec(lcmd)
         If lcmd.cmdType = BExXSLCommand.XSLCmdTypes.xslt Then
           res = lcmd.output
+          lArgs = lcmd.args
         End If
 
       Next
 
-      If lcmd.args.GetParam("RULEOUTPUT", "") <> "" Then
-        Return Document(CStr(xArgs.XsltArgs.GetParam("RULEOUTPUT", "")))
+      If lArgs.GetParam("RULEOUTPUT", "") <> "" Then
+        Return Document(lArgs.GetParam("RULEOUTPUT", ""))
       Else
         Return Document(res)
       End If

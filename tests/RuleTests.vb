@@ -32,6 +32,16 @@ Public Class RuleTests
         Assert.Null(BExXSLCommand.GetCommand("rem x", "", lArgs))
         Assert.Null(BExXSLCommand.GetCommand("unknown x", "", lArgs))
         Assert.Throws(Of BExXMLServiceException)(Function() BExXMLDoc.FactoryFromTransformByRule("rules/none.rul"))
+
+        ' A rule ending in copy gives its last transform, RULEOUTPUT on the last line names the
+        ' result, and a rule without a transform gives its input back.
+        Put("rules/c.rul", "msxsl RULEINPUT tag.xsl -o temporary1" & vbLf & "copy a b")
+        Assert.Equal("<x>tmp</x>", lIn.TransformByRule("rules/c.rul").OuterXml)
+        Put("rules/o.rul", "msxsl RULEINPUT tag.xsl -o RULEOUTPUT RULEOUTPUT=lineout")
+        Dim lLineOut As BExXMLDoc = lIn.TransformByRule("rules/o.rul")
+        Assert.Same(BExXThree.Document("lineout"), lLineOut)
+        Put("rules/e.rul", "rem nothing to do")
+        Assert.Same(lIn, lIn.TransformByRule("rules/e.rul"))
     End Sub
 
     <Fact>
