@@ -176,8 +176,9 @@ Namespace BExXMLServices
 
                 BExTrace.Write("FileNotFoundException Filename:" & fnfex.FileName & " " & fnfex.ToString)
                 ' A failed load is retried once, only if ForceReloadFileFN reports success. An
-                ' exception from the retry propagates to the caller.
-                If BExFileServices.ForceReloadFileFN(fullfn) Then MyBase.Load(fullfn)
+                ' exception from the retry propagates to the caller; without a retry the missing
+                ' file is reported.
+                If BExFileServices.ForceReloadFileFN(fullfn) Then MyBase.Load(fullfn) Else BExXThree.StdException("FileNotFoundException", fnfex, fullfn)
             Catch e As System.Xml.XmlException
                 Dim psXmlEx As String
                 Dim xmlex As System.Xml.XmlException = e
@@ -207,7 +208,7 @@ Namespace BExXMLServices
                 psFnfex = fnfex.ToString
 
                 BExTrace.Write("FileNotFoundException Filename:" & fnfex.FileName & " " & fnfex.ToString)
-                If BExFileServices.ForceReloadFile(fn) Then MyBase.Load(fn)
+                If BExFileServices.ForceReloadFile(fn) Then MyBase.Load(fn) Else BExXThree.StdException("FileNotFoundException", fnfex, fn)
             Catch e As System.Xml.XmlException
                 Dim psXmlEx As String
                 Dim xmlex As System.Xml.XmlException = e
@@ -239,13 +240,13 @@ Namespace BExXMLServices
                 psFnfex = fnfex.ToString
 
                 BExTrace.Write("FileNotFoundException Filename:" & fnfex.FileName & " " & fnfex.ToString)
-                If BExFileServices.ForceReloadFile(fn) Then MyBase.Load(fn)
+                If BExFileServices.ForceReloadFile(fn) Then MyBase.Load(BExFileServices.ResolveFilename(fn)) Else BExXThree.StdException("FileNotFoundException", fnfex, fn)
             Catch e As System.Xml.XmlException
                 Dim psXmlEx As String
                 Dim xmlex As System.Xml.XmlException = e
                 psXmlEx = xmlex.ToString
                 BExTrace.Write("XMLException Filename:" & fn & " " & xmlex.ToString)
-                If BExFileServices.ForceReloadFile(fn) Then MyBase.Load(fn)
+                If BExFileServices.ForceReloadFile(fn) Then MyBase.Load(BExFileServices.ResolveFilename(fn))
                 BExXThree.StdException("XMLException", xmlex, fn)
             End Try
             ' This goes through the URN setter, so unlike LoadFile it leaves OrigOnDisk False

@@ -34,8 +34,12 @@ Public Class DocumentTests
         Dim lHtml As String = BExXThree.ErrorHTML()
         Assert.Contains("Filename=" & lFn, lHtml)
         Assert.Contains("Inner Exception", lHtml)
-        Dim lMissing As New BExXMLDoc : lMissing.LoadFile("missing.xml")
-        Assert.Null(lMissing.DocumentElement)
+        ' A missing file is reported and not cached as an empty document.
+        For Each lLoad As Action In {Sub() Call New BExXMLDoc().LoadFile("missing.xml"), Sub() Call New BExXMLDoc().Load("missing.xml"),
+                                     Sub() Call New BExXMLDoc().LoadFileFN(Path.Combine(Root, "missing.xml"))}
+            Assert.IsType(Of FileNotFoundException)(Assert.Throws(Of BExXMLServiceException)(lLoad).InnerException)
+        Next
+        Assert.False(BExXThree.XMLDocs.ContainsKey("missing.xml"))
     End Sub
 
     <Fact>
