@@ -425,9 +425,10 @@ Namespace BExXMLServices
                     Dim th_MyXMLDoc As BExXMLDoc = New BExXMLDoc
                     Try
                         th_MyXMLDoc.LoadXml(iValue)
-                        ' Only the first child of the parsed document is taken; ImportNode copies
-                        ' it into the target document.
-                        Dim th_NewImportedNode As XmlNode = th_ResNode.OwnerDocument.ImportNode(th_MyXMLDoc.FirstChild, True)
+                        ' Only the root element of the parsed document is taken, without a
+                        ' declaration or comments before it; ImportNode copies it into the target
+                        ' document.
+                        Dim th_NewImportedNode As XmlNode = th_ResNode.OwnerDocument.ImportNode(th_MyXMLDoc.DocumentElement, True)
                         ' Removes backwards so the indexes of the remaining children stay valid.
                         For i As Integer = th_ResNode.ChildNodes.Count - 1 To 0 Step -1
                             Dim th_FirstChild As XmlNode = th_ResNode.ChildNodes.Item(i)
@@ -450,7 +451,7 @@ Namespace BExXMLServices
                     Dim th_MyXMLDoc As BExXMLDoc = New BExXMLDoc
                     Try
                         th_MyXMLDoc.LoadXml(iValue)
-                        Dim th_NewImportedNode As XmlNode = th_ResNode.OwnerDocument.ImportNode(th_MyXMLDoc.FirstChild, True)
+                        Dim th_NewImportedNode As XmlNode = th_ResNode.OwnerDocument.ImportNode(th_MyXMLDoc.DocumentElement, True)
                         For i As Integer = th_ResNode.ChildNodes.Count - 1 To 0 Step -1
                             Dim th_FirstChild As XmlNode = th_ResNode.ChildNodes.Item(i)
                             th_FirstChild.ParentNode.RemoveChild(th_FirstChild)
@@ -696,7 +697,10 @@ Namespace BExXMLServices
             Dim th_ResNode As XmlNode
             Do
                 th_ResNode = iNode.SelectSingleNode(iXPath, iNSMgr)
-                If Not th_ResNode Is Nothing Then
+                If TypeOf th_ResNode Is XmlAttribute Then
+                    ' An attribute has no parent node; its owner element holds it.
+                    CType(th_ResNode, XmlAttribute).OwnerElement.Attributes.Remove(CType(th_ResNode, XmlAttribute))
+                ElseIf Not th_ResNode Is Nothing Then
                     th_ResNode.ParentNode.RemoveChild(th_ResNode)
                 End If
             Loop Until th_ResNode Is Nothing
@@ -1081,6 +1085,8 @@ Namespace BExXMLServices
 
             Public Shared Function GetChildValueBool(ByVal iEL As XmlElement, ByVal iName As String, ByVal iDefault As Boolean) As Boolean
                 Dim th_strng As String = GetChildValue(iEL, iName)
+                ' A missing column or an empty value gives iDefault.
+                If th_strng = String.Empty Then Return iDefault
                 Return BExTypeConversions.StringToBool(th_strng)
             End Function
 

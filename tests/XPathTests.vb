@@ -25,7 +25,8 @@ Public Class XPathTests
         BExXMLShared.SetXPATHCreating(lR, lNs, "a/item[2]/@v", "z")
         BExXMLShared.SetXPATHCreating(lR, lNs, "a/@v", "1")
         BExXMLShared.SetXPATHCreating(lR, lNs, "bi:n/bi:m", "a < b")
-        Assert.Equal("<r xmlns:bi=""urn:bi""><a v=""1""><v /><b k=""1""><c><x y=""1"" /></c></b><item /><item v=""z"" /></a><bi:n><bi:m>a &lt; b</bi:m></bi:n></r>", lDoc.OuterXml)
+        BExXMLShared.SetXPATHCreating(lR, lNs, "a/v", "<?xml version='1.0'?><!--c--><w/>")
+        Assert.Equal("<r xmlns:bi=""urn:bi""><a v=""1""><v><w /></v><b k=""1""><c><x y=""1"" /></c></b><item /><item v=""z"" /></a><bi:n><bi:m>a &lt; b</bi:m></bi:n></r>", lDoc.OuterXml)
 
         Assert.False(BExXMLShared.SetXPATHCreatingIfDistinct(lR, lNs, "a/item[2]/@v", "z"))
         Assert.True(BExXMLShared.SetXPATHCreatingIfDistinct(lR, lNs, "a/item[2]/@v", "w"))
@@ -64,6 +65,7 @@ Public Class XPathTests
         Assert.Equal(4, BExXMLShared.ABAPXML.GetChildValueInt(lRow, "H", 4))
         Assert.True(BExXMLShared.ABAPXML.GetChildValueBool(lRow, "F", False))
         Assert.False(BExXMLShared.ABAPXML.GetChildValueBool(lRow, "H", True))
+        Assert.True(BExXMLShared.ABAPXML.GetChildValueBool(lRow, "Z", True))
     End Sub
 
     <Fact>
@@ -83,8 +85,8 @@ Public Class XPathTests
         BExXMLShared.importAsFirstChild(lR, lOther.DocumentElement)
         BExXMLShared.replaceNode(lR.FirstChild, lOther.DocumentElement("p"))
         BExXMLShared.CopyExternalNodeAndAddBelow(lR, lOther.DocumentElement)
-        BExXMLShared.RemoveXPathNodes(lDoc, Nothing, "//b")
-        Assert.Equal("<r xmlns:u=""urn:u""><p /><v:aa k=""1"" xmlns:v=""urn:u"">x</v:aa><v:c xmlns:v=""urn:u"" />keepT<o z=""9"">ot<p /></o></r>", lR.OuterXml)
+        BExXMLShared.RemoveXPathNodes(lDoc, Nothing, "//b|//@k")
+        Assert.Equal("<r xmlns:u=""urn:u""><p /><v:aa xmlns:v=""urn:u"">x</v:aa><v:c xmlns:v=""urn:u"" />keepT<o z=""9"">ot<p /></o></r>", lR.OuterXml)
         Assert.Equal("<o z=""9"">ot<p /></o>", lOther.OuterXml)
 
         Dim lTarget As XmlElement = lDoc.CreateElement("tg")
