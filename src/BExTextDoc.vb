@@ -57,7 +57,7 @@ Public Class BExTextDoc
     Public Overloads Sub LoadNonXML(ByVal iStringWriter As StringWriter)
         iStringWriter.Flush()
         Text = iStringWriter.GetStringBuilder.ToString
-        StringToFile("temp/testdirect.htm", Text)
+        If BExTrace.TrcApp.TraceVerbose Then StringToFile("temp/testdirect.htm", Text)
         MyBase.DocType = BExXMLDoc.XMLDocType.NONXML
     End Sub
    
