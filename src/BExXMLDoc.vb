@@ -337,11 +337,11 @@ Namespace BExXMLServices
                         For Each lde As DictionaryEntry In iArgs.Keys
                             Dim ParameterName As String = CStr(lde.Key)
                             ' Each parameter key must have the form "namespace:name", so "ns:p"
-                            ' gives namespace "ns" and name "p". A key without a colon fails on
-                            ' the second Split index, and that error is wrapped below. Parts after
-                            ' a second colon are dropped.
-                            Dim [NameSpace] As String = ParameterName.Split(":")(0)
-                            ParameterName = ParameterName.Split(":")(1)
+                            ' gives namespace "ns" and name "p". The name follows the last colon,
+                            ' as a namespace URI such as "urn:ns" holds colons of its own. A key
+                            ' without a colon fails on Substring, and that error is wrapped below.
+                            Dim [NameSpace] As String = ParameterName.Substring(0, ParameterName.LastIndexOf(":"))
+                            ParameterName = ParameterName.Substring(ParameterName.LastIndexOf(":") + 1)
                             loProc.addParameter(ParameterName, lde.Value, [NameSpace])
                         Next
                         loProc.input = loINDoc

@@ -34,9 +34,9 @@ Public Class TransformTests
     Public Sub J6_TransformMSXML40_PassesNamespacedParameters()
         Dim lIn As New BExXMLDoc : lIn.LoadXml("<a/>")
         Dim lArgs As New BExXSLTArgumentList
-        lArgs.AddParam("p", "1") : lArgs.AddParam("q", "ns", "2")
-        Dim lXsl As BExXMLDoc = Xsl("<xsl:param name='p'/><xsl:param name='n:q' xmlns:n='ns'/><xsl:template match='a'><b p='{$p}' q='{$n:q}' xmlns:n='ns'/></xsl:template>")
-        Assert.Equal("<b p=""1"" q=""2"" xmlns:n=""ns"" />", lIn.Transform(lXsl, lArgs, BExXMLDoc.ENUMXSLTransformationType.MSXML40).DocumentElement.OuterXml)
+        lArgs.AddParam("p", "1") : lArgs.AddParam("q", "urn:ns", "2")
+        Dim lXsl As BExXMLDoc = Xsl("<xsl:param name='p'/><xsl:param name='n:q' xmlns:n='urn:ns'/><xsl:template match='a'><b p='{$p}' q='{$n:q}' xmlns:n='urn:ns'/></xsl:template>")
+        Assert.Equal("<b p=""1"" q=""2"" xmlns:n=""urn:ns"" />", lIn.Transform(lXsl, lArgs, BExXMLDoc.ENUMXSLTransformationType.MSXML40).DocumentElement.OuterXml)
         Assert.Throws(Of BExXMLServiceException)(Function() lIn.Transform(Xsl("<xsl:template match='a'><xsl:bogus/></xsl:template>"), lArgs, BExXMLDoc.ENUMXSLTransformationType.MSXML40))
     End Sub
 
