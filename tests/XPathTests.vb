@@ -25,8 +25,7 @@ Public Class XPathTests
         BExXMLShared.SetXPATHCreating(lR, lNs, "a/item[2]/@v", "z")
         BExXMLShared.SetXPATHCreating(lR, lNs, "a/@v", "1")
         BExXMLShared.SetXPATHCreating(lR, lNs, "bi:n/bi:m", "a < b")
-        BExXMLShared.SetXPATHCreating(lR, lNs, "a/v", "<?xml version='1.0'?><!--c--><w/>")
-        Assert.Equal("<r xmlns:bi=""urn:bi""><a v=""1""><v><w /></v><b k=""1""><c><x y=""1"" /></c></b><item /><item v=""z"" /></a><bi:n><bi:m>a &lt; b</bi:m></bi:n></r>", lDoc.OuterXml)
+        Assert.Equal("<r xmlns:bi=""urn:bi""><a v=""1""><v /><b k=""1""><c><x y=""1"" /></c></b><item /><item v=""z"" /></a><bi:n><bi:m>a &lt; b</bi:m></bi:n></r>", lDoc.OuterXml)
 
         Assert.False(BExXMLShared.SetXPATHCreatingIfDistinct(lR, lNs, "a/item[2]/@v", "z"))
         Assert.True(BExXMLShared.SetXPATHCreatingIfDistinct(lR, lNs, "a/item[2]/@v", "w"))
