@@ -340,8 +340,9 @@ Namespace BExXMLServices
                             ' gives namespace "ns" and name "p". The name follows the last colon,
                             ' as a namespace URI such as "urn:ns" holds colons of its own. A key
                             ' without a colon fails on Substring, and that error is wrapped below.
-                            Dim [NameSpace] As String = ParameterName.Substring(0, ParameterName.LastIndexOf(":"))
-                            ParameterName = ParameterName.Substring(ParameterName.LastIndexOf(":") + 1)
+                            Dim lSep As Integer = ParameterName.LastIndexOf(":")
+                            Dim [NameSpace] As String = ParameterName.Substring(0, lSep)
+                            ParameterName = ParameterName.Substring(lSep + 1)
                             loProc.addParameter(ParameterName, lde.Value, [NameSpace])
                         Next
                         loProc.input = loINDoc
