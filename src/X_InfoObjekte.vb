@@ -3,7 +3,7 @@ Imports BExCommon.BExFileServices
 Imports BExCommon.BExCommonServices
 Imports BExCommon.BExStringServices
 Imports BExCommon.BExRegistryServices
-Imports Microsoft.mshtml
+Imports mshtml
 Imports MSXML2
 
 Namespace BExXMLServices
