@@ -168,21 +168,13 @@ Namespace BExXMLServices
         Public Sub LoadFileFN(ByVal fullfn As String)
             Try
                 MyBase.Load(fullfn)
-            Catch e As System.IO.FileNotFoundException
-                Dim psFnfex As String
-                Dim fnfex As System.IO.FileNotFoundException = e
-
-                psFnfex = fnfex.ToString
-
+            Catch fnfex As System.IO.FileNotFoundException
                 BExTrace.Write("FileNotFoundException Filename:" & fnfex.FileName & " " & fnfex.ToString)
                 ' A failed load is retried once, only if ForceReloadFileFN reports success. An
                 ' exception from the retry propagates to the caller; without a retry the missing
                 ' file is reported.
                 If BExFileServices.ForceReloadFileFN(fullfn) Then MyBase.Load(fullfn) Else BExXThree.StdException("FileNotFoundException", fnfex, fullfn)
-            Catch e As System.Xml.XmlException
-                Dim psXmlEx As String
-                Dim xmlex As System.Xml.XmlException = e
-                psXmlEx = xmlex.ToString
+            Catch xmlex As System.Xml.XmlException
                 BExTrace.Write("XMLException Filename:" & fullfn & " " & xmlex.ToString)
                 If BExFileServices.ForceReloadFileFN(fullfn) Then MyBase.Load(fullfn)
                 ' The XmlException is passed to StdException after the retry attempt, whatever the
@@ -201,18 +193,10 @@ Namespace BExXMLServices
             Dim fn As String = BExFileServices.ResolveFilename(fnx)
             Try
                 MyBase.Load(fn)
-            Catch e As System.IO.FileNotFoundException
-                Dim psFnfex As String
-                Dim fnfex As System.IO.FileNotFoundException = e
-
-                psFnfex = fnfex.ToString
-
+            Catch fnfex As System.IO.FileNotFoundException
                 BExTrace.Write("FileNotFoundException Filename:" & fnfex.FileName & " " & fnfex.ToString)
                 If BExFileServices.ForceReloadFile(fn) Then MyBase.Load(fn) Else BExXThree.StdException("FileNotFoundException", fnfex, fn)
-            Catch e As System.Xml.XmlException
-                Dim psXmlEx As String
-                Dim xmlex As System.Xml.XmlException = e
-                psXmlEx = xmlex.ToString
+            Catch xmlex As System.Xml.XmlException
                 BExTrace.Write("XMLException Filename:" & fn & " " & xmlex.ToString)
                 If BExFileServices.ForceReloadFile(fn) Then MyBase.Load(fn)
                 BExXThree.StdException("XMLException", xmlex, fn)
@@ -233,18 +217,10 @@ Namespace BExXMLServices
         Public Overloads Sub Load(ByVal fn As String)
             Try
                 MyBase.Load(BExFileServices.ResolveFilename(fn))
-            Catch e As System.IO.FileNotFoundException
-                Dim psFnfex As String
-                Dim fnfex As System.IO.FileNotFoundException = e
-
-                psFnfex = fnfex.ToString
-
+            Catch fnfex As System.IO.FileNotFoundException
                 BExTrace.Write("FileNotFoundException Filename:" & fnfex.FileName & " " & fnfex.ToString)
                 If BExFileServices.ForceReloadFile(fn) Then MyBase.Load(BExFileServices.ResolveFilename(fn)) Else BExXThree.StdException("FileNotFoundException", fnfex, fn)
-            Catch e As System.Xml.XmlException
-                Dim psXmlEx As String
-                Dim xmlex As System.Xml.XmlException = e
-                psXmlEx = xmlex.ToString
+            Catch xmlex As System.Xml.XmlException
                 BExTrace.Write("XMLException Filename:" & fn & " " & xmlex.ToString)
                 If BExFileServices.ForceReloadFile(fn) Then MyBase.Load(BExFileServices.ResolveFilename(fn))
                 BExXThree.StdException("XMLException", xmlex, fn)
@@ -297,7 +273,6 @@ Namespace BExXMLServices
                         ' runs with.
                         loXslt.Load(iXSL, resolver, Me.GetType.Assembly.Evidence)
                     Catch e As XsltCompileException
-                        Dim ps As String = e.ToString
                         BExTrace.Write(e.ToString)
                         If BExTrace.TrcBatch.TraceVerbose Then
                             Throw New BExXMLServiceException(e.ToString, e)
@@ -315,8 +290,7 @@ Namespace BExXMLServices
                         Throw New BExXMLServiceException(e.ToString, e)
                     Catch e As Exception
                         BExTrace.Write("Unknown Exception: " & e.ToString)
-                        Dim es As String = e.ToString
-                        Throw New BExXMLServiceException(es, e)
+                        Throw New BExXMLServiceException(e.ToString, e)
                     End Try
                     Dim loDoc As New BExXMLDoc : loDoc.Load(loReader) : Return loDoc
                 Case ENUMXSLTransformationType.MSXML40
@@ -348,8 +322,7 @@ Namespace BExXMLServices
                         loProc.input = loINDoc
                         loProc.Transform()
 
-                        Dim loobv As Object = loProc.output
-                        lsStr = loobv
+                        lsStr = loProc.output
                     Catch e As XsltException
                         BExTrace.Write(e.ToString)
                         If BExTrace.TrcBatch.TraceVerbose Then
@@ -358,8 +331,7 @@ Namespace BExXMLServices
                         Throw New BExXMLServiceException(e.ToString, e)
                     Catch e As Exception
                         BExTrace.Write("Unknown Exception: " & e.ToString)
-                        Dim es As String = e.ToString
-                        Throw New BExXMLServiceException(es, e)
+                        Throw New BExXMLServiceException(e.ToString, e)
                     End Try
                     Dim loDoc As New BExXMLDoc
                     ' The MSXML output must be well-formed XML. A parse error here is outside the
@@ -372,7 +344,6 @@ Namespace BExXMLServices
                     Try
                         loXslt.Load(iXSL, resolver, Me.GetType.Assembly.Evidence)
                     Catch e As XsltCompileException
-                        Dim ps As String = e.ToString
                         BExTrace.Write(e.ToString)
                         If BExTrace.TrcBatch.TraceVerbose Then
                             Throw New BExXMLServiceException(e.ToString, e)
@@ -391,8 +362,7 @@ Namespace BExXMLServices
                         Throw New BExXMLServiceException(e.ToString, e)
                     Catch e As Exception
                         BExTrace.Write("Unknown Exception: " & e.ToString)
-                        Dim es As String = e.ToString
-                        Throw New BExXMLServiceException(es, e)
+                        Throw New BExXMLServiceException(e.ToString, e)
                     End Try
                     ' The text output is handed to BExTextDoc unparsed, so it need not be XML.
                     Dim loDoc As New BExTextDoc(loReaderWriter)
@@ -440,7 +410,6 @@ Namespace BExXMLServices
             Try
                 loXslt.Load(iXSL, lResolver, Me.GetType.Assembly.Evidence)
             Catch e As XsltCompileException
-                Dim ps As String = e.ToString
                 BExTrace.Write(e.ToString)
                 If BExTrace.TrcBatch.TraceVerbose Then
                     Throw New BExXMLServiceException(e.ToString, e)
@@ -461,8 +430,7 @@ Namespace BExXMLServices
                 Throw New BExXMLServiceException(e.ToString, e)
             Catch e As Exception
                 BExTrace.Write("Unknown Exception: " & e.ToString)
-                Dim es As String = e.ToString
-                Throw New BExXMLServiceException(es, e)
+                Throw New BExXMLServiceException(e.ToString, e)
             End Try
             Me.Load(loReader)
             'Store the tranform in place
@@ -956,12 +924,12 @@ Namespace BExXMLServices
                 Dim loParent As XmlElement
                 loParent = loAttr.OwnerElement()
                 lAttrCollection = New ArrayList(10)
-                loParent.RemoveAttribute(CType(cHASATTRPACKAttributeName, String))
+                loParent.RemoveAttribute(cHASATTRPACKAttributeName)
                 For Each lAttr In loParent.Attributes
                     Dim lsStr1, lsStr2 As String
                     Dim loTemp As XmlElement
                     lsStr1 = lAttr.Value
-                    If lsStr1 IsNot Nothing AndAlso lsStr1.StartsWith(CType(cPACKAttrPrefix, String)) Then
+                    If lsStr1 IsNot Nothing AndAlso lsStr1.StartsWith(cPACKAttrPrefix) Then
                         lAttrCollection.Add(lAttr)
                         lsStr1 = lsStr1.Substring(cPACKAttrPrefixLength)
                         ' This decode sits outside the Try, so a corrupted value throws out of

@@ -148,7 +148,6 @@ Namespace BExXMLServices
         Public Shared Sub StripComments(ByVal iNode As XmlNode)
             ' Always strips the whole owning document, not only the subtree of iNode, so iNode
             ' must belong to a document.
-            Dim th_Doc As XmlDocument = iNode.OwnerDocument
             StripCommentsOnChildren(iNode.OwnerDocument)
         End Sub
         '''wie oben, geht aber nur tiefer als iNode
@@ -233,7 +232,6 @@ Namespace BExXMLServices
                     iXPath = iXPath.Replace(th_Key, th_value)
                 Next
             End If
-            Dim th_Cont As Boolean = True
             ' The arithmetic pass rewrites iXPath in place through the ByRef argument; its Boolean
             ' result is not used.
             EvalXPATH(iXPath)

@@ -161,9 +161,6 @@ Namespace BExXMLServices
     ''' in a rule that names the same temporary file gets the same key.
     ''' </summary>
     Public Function ReplaceStandardArgs(iInpString As String, cArgs As BExXSLTArgumentList, iName As String) As String
-      Dim lPos As Integer
-      lPos = iName.IndexOf("FILE")
-
       If iName = "" Or iName.IndexOf("FILE") >= 0 Then
         ' file Names Processing
         Dim lStr As String
@@ -173,7 +170,6 @@ Namespace BExXMLServices
           If cArgs.FileNameDic.ContainsKey(iInpString) Then
             lStr = cArgs.FileNameDic(iInpString)
           Else
-            Dim lInp As String = iInpString
             lStr = BExXThree.GetTempKey("", ".xhtml")
             cArgs.FileNameDic.Add(iInpString, lStr)
           End If
