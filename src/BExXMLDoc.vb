@@ -274,9 +274,6 @@ Namespace BExXMLServices
                         loXslt.Load(iXSL, resolver, Me.GetType.Assembly.Evidence)
                     Catch e As XsltCompileException
                         BExTrace.Write(e.ToString)
-                        If BExTrace.TrcBatch.TraceVerbose Then
-                            Throw New BExXMLServiceException(e.ToString, e)
-                        End If
                         Throw New BExXMLServiceException(e.ToString, e)
                     End Try
                     Dim loReader As XmlReader
@@ -284,9 +281,6 @@ Namespace BExXMLServices
                         loReader = loXslt.Transform(Me, iArgs.XsltArgs, resolver)
                     Catch e As XsltException
                         BExTrace.Write(e.ToString)
-                        If BExTrace.TrcBatch.TraceVerbose Then
-                            Throw New BExXMLServiceException(e.ToString, e)
-                        End If
                         Throw New BExXMLServiceException(e.ToString, e)
                     Catch e As Exception
                         BExTrace.Write("Unknown Exception: " & e.ToString)
@@ -325,9 +319,6 @@ Namespace BExXMLServices
                         lsStr = loProc.output
                     Catch e As XsltException
                         BExTrace.Write(e.ToString)
-                        If BExTrace.TrcBatch.TraceVerbose Then
-                            Throw New BExXMLServiceException(e.ToString, e)
-                        End If
                         Throw New BExXMLServiceException(e.ToString, e)
                     Catch e As Exception
                         BExTrace.Write("Unknown Exception: " & e.ToString)
@@ -345,9 +336,6 @@ Namespace BExXMLServices
                         loXslt.Load(iXSL, resolver, Me.GetType.Assembly.Evidence)
                     Catch e As XsltCompileException
                         BExTrace.Write(e.ToString)
-                        If BExTrace.TrcBatch.TraceVerbose Then
-                            Throw New BExXMLServiceException(e.ToString, e)
-                        End If
                         Throw New BExXMLServiceException(e.ToString, e)
                     End Try
                     Dim loReaderWriter As StringWriter
@@ -356,9 +344,6 @@ Namespace BExXMLServices
                         loXslt.Transform(Me, iArgs.XsltArgs, loReaderWriter, resolver)
                     Catch e As XsltException
                         BExTrace.Write(e.ToString)
-                        If BExTrace.TrcBatch.TraceVerbose Then
-                            Throw New BExXMLServiceException(e.ToString, e)
-                        End If
                         Throw New BExXMLServiceException(e.ToString, e)
                     Catch e As Exception
                         BExTrace.Write("Unknown Exception: " & e.ToString)
@@ -411,9 +396,6 @@ Namespace BExXMLServices
                 loXslt.Load(iXSL, lResolver, Me.GetType.Assembly.Evidence)
             Catch e As XsltCompileException
                 BExTrace.Write(e.ToString)
-                If BExTrace.TrcBatch.TraceVerbose Then
-                    Throw New BExXMLServiceException(e.ToString, e)
-                End If
                 Throw New BExXMLServiceException(e.ToString, e)
             End Try
             Dim loDoc As New XmlDocument(BExXThree.theXMLImplementation)
@@ -424,9 +406,6 @@ Namespace BExXMLServices
                 loReader = loXslt.Transform(loDoc, iArgs, lResolver)
             Catch e As XsltException
                 BExTrace.Write(e.ToString)
-                If BExTrace.TrcBatch.TraceVerbose Then
-                    Throw New BExXMLServiceException(e.ToString, e)
-                End If
                 Throw New BExXMLServiceException(e.ToString, e)
             Catch e As Exception
                 BExTrace.Write("Unknown Exception: " & e.ToString)
@@ -530,8 +509,6 @@ Namespace BExXMLServices
             Get
                 ' NONXML documents yield Nothing instead of markup.
                 If DocType = XMLDocType.NONXML Then
-                    If BExTrace.TrcBatch.TraceVerbose Then
-                    End If
                     Return Nothing
                 End If
                 Return Me.InnerXml
@@ -570,8 +547,6 @@ Namespace BExXMLServices
         Overridable Overloads ReadOnly Property ToHTMLString() As String
             Get
                 If DocType = XMLDocType.NONXML Then
-                    If BExTrace.TrcBatch.TraceVerbose Then
-                    End If
                     Return Nothing
                 End If
 
@@ -823,8 +798,6 @@ Namespace BExXMLServices
                 ' if this throws, because attributes set earlier in this call stay and no
                 ' PACKITPREVSIB element has been removed yet.
                 If loNode.PreviousSibling Is Nothing Then
-                    If BExTrace.TrcBatch.TraceVerbose Then
-                    End If
                     Throw New BExXMLServiceException("Unpack: Previous Node is nothing ", Nothing)
                 Else
                     CType(loNode.PreviousSibling, XmlElement).SetAttribute(CPackPrevSibAttributeName, loString)

@@ -765,10 +765,6 @@ Namespace BExXMLServices
             ' iXMLRoot with a 1-based index per step, e.g. "a[1]/b[2]". With iXMLRoot Nothing and
             ' a node in a document, it starts at the document element.
             ConstructXPATH = ConstructCPath(iXMLRoot, iXMLTarget, String.Empty)
-            If BExTrace.TrcApp.TraceVerbose Then
-                If iXMLRoot Is Nothing Then
-                End If
-            End If
         End Function
 
         ''' <summary>

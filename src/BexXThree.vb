@@ -377,13 +377,9 @@ Namespace BExXMLServices
           lReader = BExFileServices.GetTextReader(fn)
         Catch fnf As System.IO.FileNotFoundException
           BExTrace.Write("Ex" & fn & fnf.ToString)
-          If BExTrace.TrcBatch.TraceVerbose Then
-          End If
           Throw New BExXMLServiceException("Exception processing rule " & fn, fnf)
         Catch ex As Exception
           BExTrace.Write("Ex" & fn & " " & ex.ToString)
-          If BExTrace.TrcBatch.TraceVerbose Then
-          End If
           Throw New BExXMLServiceException("Exception processing rule " & fn, ex)
         End Try
         Dim cmds As New BExXMLCommands
@@ -420,8 +416,6 @@ Namespace BExXMLServices
       End If
 
       BExTrace.Write(lStr & "Err:" & ex.ToString)
-      If BExTrace.TrcBatch.TraceVerbose Then
-      End If
 
       mLastException = New BExXMLServiceException(lStr, ex)
       Throw mLastException

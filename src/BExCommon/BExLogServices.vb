@@ -1,14 +1,12 @@
 Namespace Global.BExCommon.BExLogServices
 
     ''' <summary>
-    ''' Trace output of the library onto System.Diagnostics.Trace. The switch levels come from the
-    ''' application's configuration under the names BExTrcApp and BExTrcBatch; they are off when
-    ''' not configured.
+    ''' Trace output of the library onto System.Diagnostics.Trace. The switch level comes from the
+    ''' application's configuration under the name BExTrcApp; it is off when not configured.
     ''' </summary>
     Public Class BExTrace
 
         Public Shared ReadOnly TrcApp As New TraceSwitch("BExTrcApp", "Application trace")
-        Public Shared ReadOnly TrcBatch As New TraceSwitch("BExTrcBatch", "Batch trace")
 
         Public Shared Sub Write(ByVal iText As String)
             Trace.Write(iText)
