@@ -584,8 +584,8 @@ Namespace BExXMLServices
         ''' <remarks>Output always is valid XML</remarks>
         ''' <see>packAttribute(), isPackedAttribute()</see>
         Public Shared Function unpackAttribute(ByVal iPackedString As String) As String
-            ' The prefix is not checked here. Any failure, including a string shorter than 12
-            ' characters where Substring throws, gives an empty string.
+            ' The prefix is not checked here. Any failure, including a string shorter than the
+            ' prefix where Substring throws, gives an empty string.
             Try
                 Return EscapingServices.decodeUTF8Base64(iPackedString.Substring(cPACKAttrPrefixLength))
             Catch ex As Exception
@@ -679,7 +679,7 @@ Namespace BExXMLServices
         ''' By default "PACKIT"</param>
         ''' <remarks>
         ''' </remarks>
-        Private Sub PackXML_PACKIT(Optional ByVal iPackStr As String = "PACKIT")
+        Private Sub PackXML_PACKIT(Optional ByVal iPackStr As String = CPackTagName)
             Dim loNode As XmlNode
             ' Only PACKIT elements in the BI namespace are matched. A PACKIT whose parent is not
             ' an element fails the cast.
@@ -768,7 +768,7 @@ Namespace BExXMLServices
             End While
         End Sub
 
-        Private Sub PackXML_PACKITPREVSIB(Optional ByVal iPackStr As String = "PACKIT")
+        Private Sub PackXML_PACKITPREVSIB(Optional ByVal iPackStr As String = CPackTagName)
             Dim loNode As XmlNode
             Dim lNL As XmlNodeList = Me.GetElementsByTagName(CPackPrevSibTagName, CBINamespaceURI)
             Dim loString As String
@@ -815,7 +815,7 @@ Namespace BExXMLServices
             'BEGIN packit
             Dim loNode As XmlNode
             Dim lNL As XmlNodeList
-            lNL = Me.SelectNodes("//@SAPBWPACK")
+            lNL = Me.SelectNodes("//@" & CPackAttributeName)
             For Each loNode In lNL
                 Dim lXAttr As XmlAttribute
                 Dim lTemp As XmlElement
@@ -855,7 +855,7 @@ Namespace BExXMLServices
             'BEGIN packit
             Dim loNode As XmlNode
             Dim lNL As XmlNodeList
-            lNL = Me.SelectNodes("//@SAPBWPACKPREVSIB")
+            lNL = Me.SelectNodes("//@" & CPackPrevSibAttributeName)
             For Each loNode In lNL
                 Dim lXAttr As XmlAttribute
                 Dim lTemp As XmlElement
@@ -892,7 +892,7 @@ Namespace BExXMLServices
             Dim lAttr As XmlAttribute
             ' The marker is removed before the attribute loop so that it is not itself examined as
             ' a candidate.
-            lNL = Me.SelectNodes("//@sapbwhasattr")
+            lNL = Me.SelectNodes("//@" & cHASATTRPACKAttributeName)
             For Each loAttr In lNL
                 Dim loParent As XmlElement
                 loParent = loAttr.OwnerElement()

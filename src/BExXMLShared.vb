@@ -1275,12 +1275,12 @@ Namespace BExXMLServices
                 End Property
                 Public ReadOnly Property StrExpanded() As String
                     Get
-                        Return "param[@name='" & mStrElement & "']" & mStrCount
+                        Return cElement & "[@" & cAttributeName & "='" & mStrElement & "']" & mStrCount
                     End Get
                 End Property
                 Public ReadOnly Property StrExpandedElement() As String
                     Get
-                        Return "param[@name='" & mStrElement & "']"
+                        Return cElement & "[@" & cAttributeName & "='" & mStrElement & "']"
                     End Get
                 End Property
 
