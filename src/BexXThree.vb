@@ -106,7 +106,6 @@ Namespace BExXMLServices
               nextarg = True
             Else
               If lArg.StartsWith("-") Then Continue For ' option
-              If lArg = "" Then Continue For ' don't know if we get multiples blanks but thats ignoring them
               ' otherwise processed options
               If argno = 0 Then
                 mInput = lArg
